@@ -167,8 +167,8 @@ Module SqlServerStandIn
                     Case "I"c : w.Write(CByte(8)) : w.Write(Convert.ToInt64(x, Inv))
                     Case "F"c : w.Write(CByte(8)) : w.Write(Convert.ToDouble(x, Inv))
                     Case "D"c
-                        Dim b = Decimal.GetBits(Decimal.Truncate(Math.Abs(Dec(x)) * CDec(10 ^ scales(i))))
-                        w.Write(New Byte() {17, If(Dec(x) < 0, 0, 1)}) : w.Write(b(0)) : w.Write(b(1)) : w.Write(b(2)) : w.Write(0)
+                        Dim d = Dec(x), b = Decimal.GetBits(Decimal.Truncate(Math.Abs(d) * CDec(10 ^ scales(i))))
+                        w.Write(New Byte() {17, If(d < 0, 0, 1)}) : w.Write(b(0)) : w.Write(b(1)) : w.Write(b(2)) : w.Write(0)
                     Case Else
                         Dim t = Encoding.Unicode.GetBytes(Convert.ToString(x, Inv))
                         w.Write(CShort(t.Length)) : w.Write(t)
