@@ -1,4 +1,4 @@
--- Sample rows: three cheques of company 1 (1002 and 1003 share payment entry 2), one of company 2.
+-- Sample rows: three cheques of company 1 (1002 and 1003 share payment entry 2), two of company 2 (1001 also in company 1).
 INSERT INTO BANCO VALUES (1, '011', 'Banco Nacion  '), (2, '007', 'Banco Galicia');
 INSERT INTO CLIENTES VALUES (1, 'C001', 'Perez  ', 'Juan  '), (2, 'C002', 'Gomez', 'Ana');
 INSERT INTO SUCURSAL VALUES (1, 'S01', 'Casa Central');
@@ -11,4 +11,5 @@ INSERT INTO COBRANZAS (CODCOBRANZA, MON_CODMONEDA, CODFORCOBRO, CODSUCURSAL, COD
   (3, 2, 1, 1, 2, 1, 250, '2026-05-20', '2026-05-21');
 INSERT INTO CHEQUERECIBIDO (NUMCHEQUE, CODBANCO, CODEMPRESA, CODCOBRANZA, CODMONEDA, CODFORCOBRO, CODSUCURSAL, CODESTADO, FECHAVCTO, IMPORTE, COTIZACION1, COTIZACION2, LIBRADOR)
   VALUES ('1001', 1, 1, 1, 1, 1, 1, 1, '2026-04-01', 1500.5, 1, 1, 'Perez SA'), ('1002', 2, 1, 2, 1, 1, 1, 1, '2026-05-10', 400, 1, 1, 'Gomez SRL'),
-  ('1003', 1, 1, 2, 1, 1, 1, 2, '2026-05-15', 500, 1, 1, 'Gomez SRL'), ('2001', 1, 2, 3, 2, 1, 1, 1, '2026-06-20', 250, 1050.25, 1, 'Perez SA');
+  ('1003', 1, 1, 2, 1, 1, 1, 2, '2026-05-15', 500, 1, 1, 'Gomez SRL'), ('2001', 1, 2, 3, 2, 1, 1, 1, '2026-06-20', 250, 1050.25, 1, 'Perez SA'),
+  ('1001', 1, 2, 3, 2, 1, 1, 1, '2026-06-20', 80, 1050.25, 1, 'Diaz');

@@ -158,13 +158,14 @@ Public Class IngresoCheque
         cmd.Transaction = transaccion
         sql = ""
         Try
-            ' This matches on bank and cheque number only, so every row with that pair is deleted,
-            ' whatever its company.
-            sql = "DELETE FROM CHEQUERECIBIDO WHERE CODBANCO = @codBanco AND NUMCHEQUE = @numCheque"
+            ' This matches on bank, cheque number and payment code, so another company's cheque with
+            ' the same bank and number stays.
+            sql = "DELETE FROM CHEQUERECIBIDO WHERE CODBANCO = @codBanco AND NUMCHEQUE = @numCheque AND CODCOBRANZA = @codCobranza"
             cmd.CommandText = sql
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@codBanco", codBanco)
             cmd.Parameters.AddWithValue("@numCheque", If(numCheque, ""))
+            cmd.Parameters.AddWithValue("@codCobranza", codCobranza)
             cmd.ExecuteNonQuery()
 
             sql = ""
@@ -207,8 +208,11 @@ Public Class IngresoCheque
               "WHERE CODEMPRESA = " & codempresa & ""
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+        End Try
         Return ds
     End Function
 
@@ -233,7 +237,7 @@ Public Class IngresoCheque
                 " RTRIM(CR.LIBRADOR) AS LIBRADOR " & _
               "FROM COBRANZAS C, BANCO B, CLIENTES CL, CHEQUERECIBIDO CR, MONEDA M," & _
                 " ESTADOCHEQUE E, TIPOFORMACOBRO TF, COBRADOR CO, SUCURSAL S " & _
-              "WHERE(CR.CODBANCO = B.CODBANCO) AND CR.CODCOBRANZA = C.CODCOBRANZA AND CR.CODMONEDA = M.CODMONEDA AND CR.CODESTADO = E.CODESTADO" & _
+              "WHERE(CR.CODBANCO = B.CODBANCO) AND CR.CODCOBRANZA = C.CODCOBRANZA AND CR.CODMONEDA = C.MON_CODMONEDA AND CR.CODFORCOBRO = C.CODFORCOBRO AND CR.CODMONEDA = M.CODMONEDA AND CR.CODESTADO = E.CODESTADO" & _
                 " AND C.CODCLIENTE = CL.CODCLIENTE AND CR.CODSUCURSAL = S.CODSUCURSAL AND C.CODCOBRADOR = CO.CODCOBRADOR AND CR.CODFORCOBRO = TF.CODFORCOBRO" & _
                 " AND CR.CODEMPRESA = @codempresa AND CR.CODBANCO = @codbanco AND CR.NUMCHEQUE = @numcheque "
         da = New SqlDataAdapter(sql, cnn)
@@ -241,8 +245,11 @@ Public Class IngresoCheque
         da.SelectCommand.Parameters.AddWithValue("@codbanco", codbanco)
         da.SelectCommand.Parameters.AddWithValue("@numcheque", If(numcheque, ""))
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+        End Try
         Return ds
     End Function
 

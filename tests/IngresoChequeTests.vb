@@ -11,7 +11,7 @@ Public Class IngresoChequeTests
     End Function
 
     <Fact> Sub DsRecorrerCodigoListsOnlyThatCompanysCheques()
-        Assert.Equal({"2001/1"}, Numeros(2))
+        Assert.Equal({"1001/1", "2001/1"}, Numeros(2).OrderBy(Function(n) n))
     End Sub
 
     <Fact> Sub DsRecorrerDescripcionJoinsTheChequeTrimmedWithDayMonthYearDates()
@@ -35,6 +35,7 @@ Public Class IngresoChequeTests
     <Fact> Sub EliminarDeletesTheChequeAndItsPaymentEntry()
         Assert.True(cheques.Eliminar(1, "1001", 1, 1, 1))
         Assert.DoesNotContain("1001/1", Numeros(1))
+        Assert.Contains("1001/1", Numeros(2))
         Using cnn = New sentIngresoCheques.BD.ABD().Abrir(), cmd As New SqlClient.SqlCommand("SELECT COUNT(*) FROM COBRANZAS WHERE CODCOBRANZA = 1", cnn)
             Assert.Equal(0L, cmd.ExecuteScalar())
         End Using
