@@ -53,8 +53,6 @@ Public Class IngresoCheque
                               ByVal codCobrador As Long, ByVal fechaIngreso As String, ByVal fechaProceso As String, ByVal fechaVencimiento As String, ByVal codEstado As Long, _
                               ByVal codForCobro As Long, ByVal librador As String, ByVal importe As Decimal, ByVal codMoneda As Long, ByVal cotizacion1 As Decimal, ByVal cotizacion2 As Decimal, _
                               ByVal codUsuario As Integer, ByVal codEmpresa As String) As Boolean
-        cnn = New SqlConnection
-
         cnn = ser.Abrir
         cmd = New SqlCommand
 
@@ -66,7 +64,6 @@ Public Class IngresoCheque
         cmd.Connection = cnn
         cmd.Transaction = transacion
         Try
-            sql = ""
             sql = "UPDATE COBRANZAS SET CODSUCURSAL = @codSucursal, " & _
                   "CODCOBRADOR = @codCobrador, " & _
                   " CODCLIENTE = @codCliente, " & _
@@ -148,7 +145,6 @@ Public Class IngresoCheque
     End Function
 
     Public Function Eliminar(ByVal codBanco As Long, ByVal numCheque As String, ByVal codCobranza As Long, ByVal mon_CodMoneda As Long, ByVal codForCobro As Long) As Boolean
-        cnn = New SqlConnection
         cnn = ser.Abrir
         Dim cmd As SqlCommand = cnn.CreateCommand
         Dim transaccion As SqlTransaction
@@ -156,7 +152,6 @@ Public Class IngresoCheque
 
         cmd.Connection = cnn
         cmd.Transaction = transaccion
-        sql = ""
         Try
             ' This matches on bank, cheque number and payment code, so another company's cheque with
             ' the same bank and number stays.
@@ -168,7 +163,6 @@ Public Class IngresoCheque
             cmd.Parameters.AddWithValue("@codCobranza", codCobranza)
             cmd.ExecuteNonQuery()
 
-            sql = ""
             sql = "DELETE FROM COBRANZAS WHERE CODCOBRANZA = @codCobranza AND MON_CODMONEDA = @mon_CodMoneda AND CODFORCOBRO = @codForCobro"
             cmd.CommandText = sql
             cmd.Parameters.Clear()
@@ -199,13 +193,10 @@ Public Class IngresoCheque
     ''' DsRecorrerDescripcion takes to select one cheque.
     ''' </summary>
     Public Function DsRecorrerCodigo(ByVal codempresa As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
-        sql = ""
         sql = "SELECT NUMCHEQUE, CODBANCO " & _
               "FROM CHEQUERECIBIDO " & _
-              "WHERE CODEMPRESA = " & codempresa & ""
+              "WHERE CODEMPRESA = " & codempresa
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
         Try
@@ -217,10 +208,7 @@ Public Class IngresoCheque
     End Function
 
     Public Function DsRecorrerDescripcion(ByVal numcheque As String, ByVal codbanco As Long, ByVal codempresa As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
-        sql = ""
         sql = "SELECT" & _
                 " CR.CODCOBRANZA AS CODCOBRANZA," & _
                 " B.CODBANCO, RTRIM(B.NUMBANCO) AS NUMBANCO, RTRIM(B.DESBANCO) AS DESBANCO," & _
