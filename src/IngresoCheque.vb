@@ -26,7 +26,6 @@ Public Class IngresoCheque
     Private Shared Function GetMacAddress() As String
         Dim mc As System.Management.ManagementClass
         Dim strMacAddress As String
-        Dim mo As System.Management.ManagementObject
         Dim colMO As System.Management.ManagementObjectCollection
         Dim enumerador As System.Management.ManagementObjectCollection.ManagementObjectEnumerator
 
